@@ -71,15 +71,6 @@ Public Class HelpFormTests
     End Sub
 
     <Fact>
-    Public Sub FirstRunWithAbsolutePageUsesDefaultsAndCreatesTheFile()
-        File.Delete(CfgPath)
-        Dim r = Start(PagePath)
-        Assert.Equal(DefaultBounds(), OpenBounds(r))
-        Assert.Equal(DefaultBounds(), SavedBounds())
-        Close(r)
-    End Sub
-
-    <Fact>
     Public Sub SizeAndPlaceAreRememberedBetweenRuns()
         File.Delete(CfgPath)
         Dim moved As New Rectangle(30, 40, 500, 400)
@@ -92,15 +83,18 @@ Public Class HelpFormTests
         Close(r)
     End Sub
 
+    ' A first run (no file), an unreadable file, and one holding another type give the default window,
+    ' and the file is (re)written to hold them.
     <Theory>
-    <InlineData(False)>
-    <InlineData(True)>
-    Public Sub AnUnreadableFileGivesTheDefaultsAndIsRewritten(otherType As Boolean)
-        If otherType Then
-            WriteCfg(New List(Of String) From {"not", "options"})
-        Else
-            File.WriteAllText(CfgPath, "not an options file")
-        End If
+    <InlineData("none")>
+    <InlineData("text")>
+    <InlineData("other type")>
+    Public Sub AMissingOrUnreadableFileGivesTheDefaultsAndIsWritten(cfg As String)
+        Select Case cfg
+            Case "none" : File.Delete(CfgPath)
+            Case "text" : File.WriteAllText(CfgPath, "not an options file")
+            Case Else : WriteCfg(New List(Of String) From {"not", "options"})
+        End Select
         Dim r = Start(PagePath)
         Assert.Equal(DefaultBounds(), OpenBounds(r))
         Assert.Equal(DefaultBounds(), SavedBounds())
