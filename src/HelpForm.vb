@@ -86,9 +86,10 @@ Public Class HelpForm
 
             Else
                 FilePath = CmdArgs(0)
+                ' A relative path is taken from the current folder.
+                If Not Uri.TryCreate(FilePath, UriKind.Absolute, Nothing) Then FilePath = Path.GetFullPath(FilePath)
             End If
 
-            ' The path must be absolute; a relative argument makes this constructor throw.
             .WebBrowser1.Url = New System.Uri(FilePath, UriKind.Absolute)
 
             ' Just in case screen size has been changed (or for first run) then recalculate screen position and move the window

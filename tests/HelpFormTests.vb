@@ -117,10 +117,10 @@ Public Class HelpFormTests
     End Sub
 
     <Fact>
-    Public Sub ARelativePathThrows()
+    Public Sub ARelativePathOpensTheWindow()
         Dim r = Start(Path.Combine("Help", "page.htm"))
-        Assert.True(r.Thread.Join(20000))
-        Assert.IsType(Of UriFormatException)(r.Failure)
+        OpenBounds(r)
+        Close(r)
     End Sub
 
 End Class
